@@ -54,11 +54,14 @@ Public Class SQLServerFixture
 
 End Class
 
-Public Class SQLLoggingTests
+''' <summary>
+''' Points the SQL logging globals at the stand-in, under a machine name of each test's own.
+''' </summary>
+Public MustInherit Class SQLTestBase
     Implements IClassFixture(Of SQLServerFixture), IDisposable
 
-    Private ReadOnly fix_Server As SQLServerFixture
-    Private ReadOnly str_Machine As String = str_EnvComputerName
+    Protected ReadOnly fix_Server As SQLServerFixture
+    Protected ReadOnly str_Machine As String = str_EnvComputerName
     Private ReadOnly dtm_Start As DateTime = dtm_AppStartTime
 
     Public Sub New(ByVal fix_Server As SQLServerFixture)
@@ -78,13 +81,22 @@ Public Class SQLLoggingTests
         dtm_AppStartTime = dtm_Start
     End Sub
 
-    Private Function func_Reported() As List(Of Object())
+    Protected Function func_Reported() As List(Of Object())
         Return fix_Server.func_Rows("SELECT AppName, AppVersion, AppGUID, AppUninstallString, AppStatus, CAST(ComplianceRunTime AS TEXT) FROM AppReporting WHERE MachineName='" & str_EnvComputerName & "' ORDER BY AppName")
     End Function
 
-    Private Function func_Action(ByVal str_Name As String, ByVal str_Version As String, ByVal str_GUID As String, ByVal str_Uninstall As String) As struct_ActionApplication
+    Friend Function func_Action(ByVal str_Name As String, ByVal str_Version As String, ByVal str_GUID As String, ByVal str_Uninstall As String) As struct_ActionApplication
         Return New struct_ActionApplication(str_Name, False, str_Version, Nothing, "Reason", str_GUID IsNot Nothing, str_GUID, str_Uninstall, False)
     End Function
+
+End Class
+
+Public Class SQLLoggingTests
+    Inherits SQLTestBase
+
+    Public Sub New(ByVal fix_Server As SQLServerFixture)
+        MyBase.New(fix_Server)
+    End Sub
 
     <Fact>
     Public Sub InitialReportInsertsTheMachineThenUpdatesItsRunTime()
