@@ -51,21 +51,6 @@ Public Class RemovalTests
     End Function
 
     <Fact>
-    Public Sub ScriptUninstallerThatRemovesItsEntryEndsRemoved()
-        sub_AddUninstallEntry("TestScriptTool", "Test Script Tool", "1.0", "unused")
-        Dim arr_Statuses As String() = Nothing
-        Try
-            Dim arr_Changed = func_ReportAndAction({func_Action("Test Script Tool", "1.0", Nothing, func_RemovingScript("TestScriptTool") & " /S")}, arr_Statuses)
-
-            Assert.Equal({"Test Script Tool"}, arr_Changed)
-            Assert.Equal({"Removed"}, arr_Statuses)
-            Assert.DoesNotContain("testscripttool", func_Registered(), StringComparer.OrdinalIgnoreCase)
-        Finally
-            sub_RemoveUninstallEntries("TestScriptTool")
-        End Try
-    End Sub
-
-    <Fact>
     Public Sub WindowsInstallerEntryIsRemovedThroughMSIExec()
         sub_AddUninstallEntry("{TEST-MSI-1}", "Test Installer Tool", "1.0", "MsiExec.exe /X{TEST-MSI-1}")
         Dim arr_Statuses As String() = Nothing
@@ -81,7 +66,7 @@ Public Class RemovalTests
     End Sub
 
     <Fact>
-    Public Sub MissingOrFailingUninstallerFailsWithoutStoppingTheRest()
+    Public Sub MissingOrFailingUninstallerFailsWithoutStoppingAScriptThatRemovesItsEntry()
         sub_AddUninstallEntry("TestAfterTool", "Test C After Tool", "1.0", "unused")
         Dim arr_Statuses As String() = Nothing
         Try
@@ -91,6 +76,7 @@ Public Class RemovalTests
 
             Assert.Equal({"Test A Missing Tool", "Test B Failing Tool", "Test C After Tool"}, arr_Changed)
             Assert.Equal({"Failed", "Failed", "Removed"}, arr_Statuses)
+            Assert.DoesNotContain("testaftertool", func_Registered(), StringComparer.OrdinalIgnoreCase)
         Finally
             sub_RemoveUninstallEntries("TestAfterTool")
         End Try

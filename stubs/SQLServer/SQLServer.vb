@@ -49,7 +49,9 @@ Module mdl_SQLServer
                     Select Case byt_Type
                         Case &H12 : sub_Send(stm_Client, func_PreLoginReply())
                         Case &H10 : sub_Send(stm_Client, func_LoginReply(byt_Message))
-                        Case &H1 : sub_Send(stm_Client, func_Execute(Encoding.Unicode.GetString(byt_Message, func_HeadersLength(byt_Message), byt_Message.Length - func_HeadersLength(byt_Message)), New Dictionary(Of String, Object), False))
+                        Case &H1
+                            Dim int_Text As Integer = func_HeadersLength(byt_Message)
+                            sub_Send(stm_Client, func_Execute(Encoding.Unicode.GetString(byt_Message, int_Text, byt_Message.Length - int_Text), New Dictionary(Of String, Object), False))
                         Case &H3 : sub_Send(stm_Client, func_RPC(byt_Message))
                         Case &H6 : sub_Send(stm_Client, func_Done(&HFD, &H20, 0, 0))
                         Case Else : Exit Do
