@@ -194,7 +194,7 @@ Module mdl_Globals
         sub_DebugMessage("Application Running Time: " & obj_RunTime & (" seconds"))
 
         ' -1 converts to True, so the exit code is also shown in a message box when logging is on.
-        sub_DebugMessage("Exiting Application with Exit Code: " & int_ExitCode, , -1)
+        sub_DebugMessage("Exiting Application with Exit Code: " & int_ExitCode, -1)
         sub_DebugMessage()
 
         'Release DebugLogFile
