@@ -118,7 +118,7 @@ Public Class cls_ActionApplications
                         End If
 
                         'Is this rundll32?
-                        If str_CleanUninstallString.ToUpper().Substring(0, 9) = "RUNDLL32 " Then
+                        If Left(str_CleanUninstallString.ToUpper(), 9) = "RUNDLL32 " Then
                             str_UninstallFile = Path.Combine(Environment.SystemDirectory, "RunDLL32.Exe")
                             ' Everything after the first space is passed to rundll32 as its
                             ' arguments.
@@ -180,6 +180,7 @@ Public Class cls_ActionApplications
                     Do
 
                         Thread.Sleep(1000)
+                        dbl_TimeTaken = System.Math.Round((Now() - _dtm_ScanTimeStart).TotalSeconds, 2)
 
                         If _process.HasExited Then
 
@@ -224,7 +225,7 @@ Public Class cls_ActionApplications
 
                     Loop Until bln_AppSuccessfullyRemoved = True Or dbl_TimeTaken >= Integer.Parse(My.Resources.Removal_Timeout)
 
-                    If dbl_TimeTaken >= Integer.Parse(My.Resources.Removal_Timeout) Then
+                    If bln_AppSuccessfullyRemoved = False Then
                         Throw New Exception("The application was not removed within a reasonable amount of time")
                     End If
 
@@ -236,6 +237,10 @@ Public Class cls_ActionApplications
                     ' application, so one bad entry does not stop the rest.
                     sub_DebugMessage(vbTab & "Unable to action application: " & struct_App.Name & ". " & ex.Message, True, MsgBoxStyle.Exclamation, False)
                     SQLLogging.SendApplicationStatus(struct_App.Name, "Failed")
+                Finally
+                    ' Releases the process handle. An uninstaller still running after the timeout
+                    ' is left to run.
+                    If _process IsNot Nothing Then _process.Dispose()
                 End Try
 
             End If

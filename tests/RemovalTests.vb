@@ -66,19 +66,23 @@ Public Class RemovalTests
     End Sub
 
     <Fact>
-    Public Sub MissingOrFailingUninstallerFailsWithoutStoppingAScriptThatRemovesItsEntry()
-        sub_AddUninstallEntry("TestAfterTool", "Test C After Tool", "1.0", "unused")
+    Public Sub MissingFailingOrHangingUninstallerFailsWithoutStoppingAScriptThatRemovesItsEntry()
+        sub_AddUninstallEntry("TestAfterTool", "Test D After Tool", "1.0", "unused")
+        Dim str_HangingPid As String = Path.Combine(str_AppFolder, "hanging.pid")
+        File.Delete(str_HangingPid)
         Dim arr_Statuses As String() = Nothing
         Try
             Dim arr_Changed = func_ReportAndAction({func_Action("Test A Missing Tool", "1.0", Nothing, Path.Combine(str_AppFolder, "no-such-uninstaller.sh") & " /S"),
                                            func_Action("Test B Failing Tool", "1.0", Nothing, func_Script("failing", "exit 3") & " /S"),
-                                           func_Action("Test C After Tool", "1.0", Nothing, func_RemovingScript("TestAfterTool") & " /S")}, arr_Statuses)
+                                           func_Action("Test C Hanging Tool", "1.0", Nothing, func_Script("hanging", "echo $$ > " & str_HangingPid & "; exec sleep 600") & " /S"),
+                                           func_Action("Test D After Tool", "1.0", Nothing, func_RemovingScript("TestAfterTool") & " /S")}, arr_Statuses)
 
-            Assert.Equal({"Test A Missing Tool", "Test B Failing Tool", "Test C After Tool"}, arr_Changed)
-            Assert.Equal({"Failed", "Failed", "Removed"}, arr_Statuses)
+            Assert.Equal({"Test A Missing Tool", "Test B Failing Tool", "Test C Hanging Tool", "Test D After Tool"}, arr_Changed)
+            Assert.Equal({"Failed", "Failed", "Failed", "Removed"}, arr_Statuses)
             Assert.DoesNotContain("testaftertool", func_Registered(), StringComparer.OrdinalIgnoreCase)
         Finally
             sub_RemoveUninstallEntries("TestAfterTool")
+            If File.Exists(str_HangingPid) Then Process.GetProcessById(CInt(File.ReadAllText(str_HangingPid))).Kill()
         End Try
     End Sub
 

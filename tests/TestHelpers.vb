@@ -50,7 +50,7 @@ Module TestHelpers
     End Function
 
     ''' <summary>
-    ''' Runs a worker's SpinUp and waits for its Finished event.
+    ''' Runs a worker's SpinUp and waits for its Finished event, past a removal's 60-second timeout.
     ''' </summary>
     Public Sub sub_RunWorker(ByVal obj_Worker As Object)
         Using evt_Finished As New Threading.ManualResetEvent(False)
@@ -58,7 +58,7 @@ Module TestHelpers
             Dim evi_Finished = obj_Worker.GetType().GetEvent("Finished")
             evi_Finished.AddEventHandler(obj_Worker, [Delegate].CreateDelegate(evi_Finished.EventHandlerType, dlg_Handler.Target, dlg_Handler.Method))
             obj_Worker.SpinUp()
-            Assert.True(evt_Finished.WaitOne(60000), "Finished was not raised")
+            Assert.True(evt_Finished.WaitOne(120000), "Finished was not raised")
         End Using
     End Sub
 
