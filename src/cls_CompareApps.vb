@@ -59,6 +59,10 @@ Public Class cls_CompareApps
 
         Try
 
+            ' A new run starts with no failure and an empty action list.
+            _bln_ThreadFailed = False
+            _arr_ActionApplications.Clear()
+
             ' Create new thread
             Dim t = New ThreadStart(AddressOf _Start)
             ' If creating or starting the thread throws, _Start never runs: Finished is not raised
@@ -362,21 +366,22 @@ Public Class cls_CompareApps
 
         ' Split arrays at the dots
         Dim arr_AppVersionCurrent As String() = Split(str_AppVersionCurrentCopy, ".")
-        ' Any installed segment that Integer.Parse rejects, such as the empty middle part of
-        ' "1..2" or a value above Integer.MaxValue, throws out of this function. _Start catches
-        ' it, sets ThreadFailed and checks no further policy entries.
+        ' A segment above Integer.MaxValue makes Integer.Parse throw out of this function. _Start
+        ' catches it, sets ThreadFailed and checks no further policy entries.
         Dim arr_AppVersionCompliance As String() = Split(str_AppVersionComplianceCopy, ".")
 
         ' Do simple loop comparison to see if available version is older than installed
         Dim bln_GreaterVersion As Boolean = False
-        ' Only the installed version's segments drive this loop, and a missing or empty compliance
-        ' segment counts as 0. The first segment that differs decides: "10.2.1" against "10.3"
-        ' returns True at 2 < 3, while "2.0" against "1.5" sets bln_GreaterVersion at 2 > 1, so
-        ' the later 0 < 5 no longer returns True and the result is False.
-        For i = 0 To arr_AppVersionCurrent.Length - 1
+        ' The loop runs over the longer of the two versions, and a missing or empty segment on
+        ' either side counts as 0, so "2" against "2.5" returns True at 0 < 5. The first segment
+        ' that differs decides: "10.2.1" against "10.3" returns True at 2 < 3, while "2.0" against
+        ' "1.5" sets bln_GreaterVersion at 2 > 1, so the later 0 < 5 no longer returns True and
+        ' the result is False.
+        For i = 0 To Math.Max(arr_AppVersionCurrent.Length, arr_AppVersionCompliance.Length) - 1
 
             ' Set Defualt Value for Array Comparison (to avoid error)
             Dim int_ArrayCompliance As Integer = 0
+            Dim int_ArrayCurrent As Integer = 0
 
             ' Check if we have values to compare
             If (arr_AppVersionCompliance.Length > i) AndAlso (arr_AppVersionCompliance(i) <> Nothing) Then
@@ -386,14 +391,18 @@ Public Class cls_CompareApps
 
             End If
 
+            If (arr_AppVersionCurrent.Length > i) AndAlso (arr_AppVersionCurrent(i) <> Nothing) Then
+                int_ArrayCurrent = Integer.Parse(arr_AppVersionCurrent(i))
+            End If
+
             ' Comparison section
-            If Integer.Parse(arr_AppVersionCurrent(i)) < int_ArrayCompliance Then
+            If int_ArrayCurrent < int_ArrayCompliance Then
 
                 ' If version already identified as higher, no point in checking
                 If bln_GreaterVersion Then
 
                     ' Check if greater version
-                    If Integer.Parse(arr_AppVersionCurrent(i)) > int_ArrayCompliance Then
+                    If int_ArrayCurrent > int_ArrayCompliance Then
 
                         ' Set Greater Version to True
                         bln_GreaterVersion = True
@@ -407,7 +416,7 @@ Public Class cls_CompareApps
 
                 End If
 
-            ElseIf Integer.Parse(arr_AppVersionCurrent(i)) > int_ArrayCompliance Then
+            ElseIf int_ArrayCurrent > int_ArrayCompliance Then
 
                 ' Set Greater Version to True
                 bln_GreaterVersion = True

@@ -7,10 +7,10 @@ Public Class EnumerateAndCompareTests
         Return obj_Enumerate.Applications.Cast(Of struct_InstalledApplication).ToList()
     End Function
 
-    Private Function func_Compare(ByVal arr_Installed As struct_InstalledApplication(), ByVal arr_Policy As struct_PolicyApplication(), Optional ByVal bln_Fails As Boolean = False) As List(Of struct_ActionApplication)
+    Private Function func_Compare(ByVal arr_Installed As struct_InstalledApplication(), ByVal arr_Policy As struct_PolicyApplication()) As List(Of struct_ActionApplication)
         Dim obj_Compare As New cls_CompareApps(New ArrayList(arr_Installed), New ArrayList(arr_Policy))
         sub_RunWorker(obj_Compare)
-        Assert.Equal(bln_Fails, obj_Compare.ThreadFailed)
+        Assert.False(obj_Compare.ThreadFailed)
         Return obj_Compare.ActionApplications.Cast(Of struct_ActionApplication).ToList()
     End Function
 
@@ -71,19 +71,19 @@ Public Class EnumerateAndCompareTests
     <Fact>
     Public Sub VersionsCompareSegmentBySegment()
         Dim arr_Actions = func_Compare({func_Installed("A", "10.2.1"), func_Installed("B", "2.0"), func_Installed("C", "4_1_2"),
-                                        func_Installed("D", "v2.5b"), func_Installed("E", Nothing)},
+                                        func_Installed("D", "v2.5b"), func_Installed("E", Nothing), func_Installed("F", "2")},
                                        {func_Policy("A", "10.3"), func_Policy("B", "1.5"), func_Policy("C", "4.1.3"),
-                                        func_Policy("D", "2.5"), func_Policy("E", "1.0")})
+                                        func_Policy("D", "2.5"), func_Policy("E", "1.0"), func_Policy("F", "2.5")})
 
-        Assert.Equal({"A", "C", "E"}, arr_Actions.Select(Function(a) a.Name))
+        Assert.Equal({"A", "C", "E", "F"}, arr_Actions.Select(Function(a) a.Name))
     End Sub
 
     <Fact>
-    Public Sub UnreadableInstalledVersionFailsTheComparison()
-        Dim arr_Actions = func_Compare({func_Installed("Broken", "1..2"), func_Installed("Later", "1.0")},
-                                       {func_Policy("Broken", "1.0"), func_Policy("Later", "2.0")}, True)
+    Public Sub EmptyInstalledVersionSegmentsCountAsZero()
+        Dim arr_Actions = func_Compare({func_Installed("Beta", "beta"), func_Installed("Later", "1.0")},
+                                       {func_Policy("Beta", "1.0"), func_Policy("Later", "2.0")})
 
-        Assert.Empty(arr_Actions)
+        Assert.Equal({"Beta", "Later"}, arr_Actions.Select(Function(a) a.Name))
     End Sub
 
     <Fact>
