@@ -67,9 +67,10 @@ Public Class cls_EnumerateApps
     Public Sub SpinUp()
         Try
 
-            ' Only the completion flag is reset here. ThreadFailed and the list keep their earlier
-            ' values.
+            ' Only the completion and failure flags are reset here. The list keeps its earlier
+            ' entries.
             _bln_ThreadComplete = False
+            _bln_ThreadFailed = False
 
             Dim st As New ThreadStart(AddressOf _Start)
             _thread = New Thread(st)
@@ -119,62 +120,66 @@ Public Class cls_EnumerateApps
                 ' method is kept. Reverse means that among duplicates inside one hive, the subkey
                 ' listed last wins.
                 For Each str_Key As String In key_HKLM.GetSubKeyNames.Reverse
-                    Dim newKey As RegistryKey = key_HKLM.OpenSubKey(str_Key)
+                    Using newKey As RegistryKey = key_HKLM.OpenSubKey(str_Key)
 
-                    ' Entries that lack either a display name or an uninstall command are left
-                    ' out.
-                    If Not newKey.GetValue("DISPLAYNAME") = Nothing And _
-                       Not newKey.GetValue("UNINSTALLSTRING") = Nothing Then
+                        ' Entries that lack either a display name or an uninstall command are left
+                        ' out.
+                        If Not newKey.GetValue("DISPLAYNAME") = Nothing And _
+                           Not newKey.GetValue("UNINSTALLSTRING") = Nothing Then
 
-                        Dim bln_Exists As Boolean = False
+                            Dim bln_Exists As Boolean = False
 
-                        ' Duplicates are found by scanning everything collected so far and
-                        ' comparing names without regard to case. For example, "Foo Tool" and "FOO
-                        ' TOOL" count as one program.
-                        For Each obj As Object In _arr_Applications
-                            Dim app As struct_InstalledApplication = DirectCast(obj, struct_InstalledApplication)
+                            ' Duplicates are found by scanning everything collected so far and
+                            ' comparing names without regard to case. For example, "Foo Tool" and "FOO
+                            ' TOOL" count as one program.
+                            For Each obj As Object In _arr_Applications
+                                Dim app As struct_InstalledApplication = DirectCast(obj, struct_InstalledApplication)
 
-                            If newKey.GetValue("DISPLAYNAME").ToString.ToUpper = app.Name.ToUpper Then bln_Exists = True
-                        Next
+                                If newKey.GetValue("DISPLAYNAME").ToString.ToUpper = app.Name.ToUpper Then bln_Exists = True
+                            Next
 
-                        If bln_Exists Then Continue For
+                            If bln_Exists Then Continue For
 
-                        ' An entry whose command contains "MSIEXEC" anywhere, in any case, is
-                        ' flagged True and keeps its subkey name instead of the command line.
-                        ' Every other entry is flagged False and keeps its raw uninstall command.
-                        If Not newKey.GetValue("UNINSTALLSTRING").ToString.ToUpper.Contains("MSIEXEC") Then
-                            _arr_Applications.Add(New struct_InstalledApplication(newKey.GetValue("DISPLAYNAME"), newKey.GetValue("DISPLAYVERSION"), False, Nothing, newKey.GetValue("UNINSTALLSTRING")))
-                        Else
-                            _arr_Applications.Add(New struct_InstalledApplication(newKey.GetValue("DISPLAYNAME"), newKey.GetValue("DISPLAYVERSION"), True, str_Key, Nothing))
+                            ' An entry whose command contains "MSIEXEC" anywhere, in any case, is
+                            ' flagged True and keeps its subkey name instead of the command line.
+                            ' Every other entry is flagged False and keeps its raw uninstall command.
+                            If Not newKey.GetValue("UNINSTALLSTRING").ToString.ToUpper.Contains("MSIEXEC") Then
+                                _arr_Applications.Add(New struct_InstalledApplication(newKey.GetValue("DISPLAYNAME"), newKey.GetValue("DISPLAYVERSION"), False, Nothing, newKey.GetValue("UNINSTALLSTRING")))
+                            Else
+                                _arr_Applications.Add(New struct_InstalledApplication(newKey.GetValue("DISPLAYNAME"), newKey.GetValue("DISPLAYVERSION"), True, str_Key, Nothing))
+                            End If
                         End If
-                    End If
+                    End Using
                 Next
+                key_HKLM.Close()
             End If
 
             If Not key_HKCU Is Nothing Then
                 For Each str_Key As String In key_HKCU.GetSubKeyNames.Reverse
-                    Dim newKey As RegistryKey = key_HKCU.OpenSubKey(str_Key)
+                    Using newKey As RegistryKey = key_HKCU.OpenSubKey(str_Key)
 
-                    If Not newKey.GetValue("DISPLAYNAME") = Nothing And _
-                       Not newKey.GetValue("UNINSTALLSTRING") = Nothing Then
+                        If Not newKey.GetValue("DISPLAYNAME") = Nothing And _
+                           Not newKey.GetValue("UNINSTALLSTRING") = Nothing Then
 
-                        Dim bln_Exists As Boolean = False
+                            Dim bln_Exists As Boolean = False
 
-                        For Each obj As Object In _arr_Applications
-                            Dim app As struct_InstalledApplication = DirectCast(obj, struct_InstalledApplication)
+                            For Each obj As Object In _arr_Applications
+                                Dim app As struct_InstalledApplication = DirectCast(obj, struct_InstalledApplication)
 
-                            If newKey.GetValue("DISPLAYNAME").ToString.ToUpper = app.Name.ToUpper Then bln_Exists = True
-                        Next
+                                If newKey.GetValue("DISPLAYNAME").ToString.ToUpper = app.Name.ToUpper Then bln_Exists = True
+                            Next
 
-                        If bln_Exists Then Continue For
+                            If bln_Exists Then Continue For
 
-                        If Not newKey.GetValue("UNINSTALLSTRING").ToString.ToUpper.Contains("MSIEXEC") Then
-                            _arr_Applications.Add(New struct_InstalledApplication(newKey.GetValue("DISPLAYNAME"), newKey.GetValue("DISPLAYVERSION"), False, Nothing, newKey.GetValue("UNINSTALLSTRING")))
-                        Else
-                            _arr_Applications.Add(New struct_InstalledApplication(newKey.GetValue("DISPLAYNAME"), newKey.GetValue("DISPLAYVERSION"), True, str_Key, Nothing))
+                            If Not newKey.GetValue("UNINSTALLSTRING").ToString.ToUpper.Contains("MSIEXEC") Then
+                                _arr_Applications.Add(New struct_InstalledApplication(newKey.GetValue("DISPLAYNAME"), newKey.GetValue("DISPLAYVERSION"), False, Nothing, newKey.GetValue("UNINSTALLSTRING")))
+                            Else
+                                _arr_Applications.Add(New struct_InstalledApplication(newKey.GetValue("DISPLAYNAME"), newKey.GetValue("DISPLAYVERSION"), True, str_Key, Nothing))
+                            End If
                         End If
-                    End If
+                    End Using
                 Next
+                key_HKCU.Close()
             End If
 
             ' On 64-bit Windows, Wow6432Node holds the 32-bit program entries. It is read only
@@ -185,54 +190,58 @@ Public Class cls_EnumerateApps
 
                 If Not key_HKLM64 Is Nothing Then
                     For Each str_Key As String In key_HKLM64.GetSubKeyNames.Reverse
-                        Dim newKey As RegistryKey = key_HKLM64.OpenSubKey(str_Key)
+                        Using newKey As RegistryKey = key_HKLM64.OpenSubKey(str_Key)
 
-                        If Not newKey.GetValue("DISPLAYNAME") = Nothing And _
-                           Not newKey.GetValue("UNINSTALLSTRING") = Nothing Then
+                            If Not newKey.GetValue("DISPLAYNAME") = Nothing And _
+                               Not newKey.GetValue("UNINSTALLSTRING") = Nothing Then
 
-                            Dim bln_Exists As Boolean = False
+                                Dim bln_Exists As Boolean = False
 
-                            For Each obj As Object In _arr_Applications
-                                Dim app As struct_InstalledApplication = DirectCast(obj, struct_InstalledApplication)
+                                For Each obj As Object In _arr_Applications
+                                    Dim app As struct_InstalledApplication = DirectCast(obj, struct_InstalledApplication)
 
-                                If newKey.GetValue("DISPLAYNAME").ToString.ToUpper = app.Name.ToUpper Then bln_Exists = True
-                            Next
+                                    If newKey.GetValue("DISPLAYNAME").ToString.ToUpper = app.Name.ToUpper Then bln_Exists = True
+                                Next
 
-                            If bln_Exists Then Continue For
+                                If bln_Exists Then Continue For
 
-                            If Not newKey.GetValue("UNINSTALLSTRING").ToString.ToUpper.Contains("MSIEXEC") Then
-                                _arr_Applications.Add(New struct_InstalledApplication(newKey.GetValue("DISPLAYNAME"), newKey.GetValue("DISPLAYVERSION"), False, Nothing, newKey.GetValue("UNINSTALLSTRING")))
-                            Else
-                                _arr_Applications.Add(New struct_InstalledApplication(newKey.GetValue("DISPLAYNAME"), newKey.GetValue("DISPLAYVERSION"), True, str_Key, Nothing))
+                                If Not newKey.GetValue("UNINSTALLSTRING").ToString.ToUpper.Contains("MSIEXEC") Then
+                                    _arr_Applications.Add(New struct_InstalledApplication(newKey.GetValue("DISPLAYNAME"), newKey.GetValue("DISPLAYVERSION"), False, Nothing, newKey.GetValue("UNINSTALLSTRING")))
+                                Else
+                                    _arr_Applications.Add(New struct_InstalledApplication(newKey.GetValue("DISPLAYNAME"), newKey.GetValue("DISPLAYVERSION"), True, str_Key, Nothing))
+                                End If
                             End If
-                        End If
+                        End Using
                     Next
+                    key_HKLM64.Close()
                 End If
 
                 If Not key_HKCU64 Is Nothing Then
                     For Each str_Key As String In key_HKCU64.GetSubKeyNames.Reverse
-                        Dim newKey As RegistryKey = key_HKCU64.OpenSubKey(str_Key)
+                        Using newKey As RegistryKey = key_HKCU64.OpenSubKey(str_Key)
 
-                        If Not newKey.GetValue("DISPLAYNAME") = Nothing And _
-                           Not newKey.GetValue("UNINSTALLSTRING") = Nothing Then
+                            If Not newKey.GetValue("DISPLAYNAME") = Nothing And _
+                               Not newKey.GetValue("UNINSTALLSTRING") = Nothing Then
 
-                            Dim bln_Exists As Boolean = False
+                                Dim bln_Exists As Boolean = False
 
-                            For Each obj As Object In _arr_Applications
-                                Dim app As struct_InstalledApplication = DirectCast(obj, struct_InstalledApplication)
+                                For Each obj As Object In _arr_Applications
+                                    Dim app As struct_InstalledApplication = DirectCast(obj, struct_InstalledApplication)
 
-                                If newKey.GetValue("DISPLAYNAME").ToString.ToUpper = app.Name.ToUpper Then bln_Exists = True
-                            Next
+                                    If newKey.GetValue("DISPLAYNAME").ToString.ToUpper = app.Name.ToUpper Then bln_Exists = True
+                                Next
 
-                            If bln_Exists Then Continue For
+                                If bln_Exists Then Continue For
 
-                            If Not newKey.GetValue("UNINSTALLSTRING").ToString.ToUpper.Contains("MSIEXEC") Then
-                                _arr_Applications.Add(New struct_InstalledApplication(newKey.GetValue("DISPLAYNAME"), newKey.GetValue("DISPLAYVERSION"), False, Nothing, newKey.GetValue("UNINSTALLSTRING")))
-                            Else
-                                _arr_Applications.Add(New struct_InstalledApplication(newKey.GetValue("DISPLAYNAME"), newKey.GetValue("DISPLAYVERSION"), True, str_Key, Nothing))
+                                If Not newKey.GetValue("UNINSTALLSTRING").ToString.ToUpper.Contains("MSIEXEC") Then
+                                    _arr_Applications.Add(New struct_InstalledApplication(newKey.GetValue("DISPLAYNAME"), newKey.GetValue("DISPLAYVERSION"), False, Nothing, newKey.GetValue("UNINSTALLSTRING")))
+                                Else
+                                    _arr_Applications.Add(New struct_InstalledApplication(newKey.GetValue("DISPLAYNAME"), newKey.GetValue("DISPLAYVERSION"), True, str_Key, Nothing))
+                                End If
                             End If
-                        End If
+                        End Using
                     Next
+                    key_HKCU64.Close()
                 End If
             End If
 
@@ -243,6 +252,7 @@ Public Class cls_EnumerateApps
 
         Catch ex As Exception
             sub_DebugMessage("	EnumApps: ERROR: Unable to enumerate the Registry. Error: " & ex.Message, False, MsgBoxStyle.Information, False)
+            _bln_ThreadFailed = True
         End Try
     End Sub
 
@@ -280,22 +290,24 @@ Public Class cls_EnumerateApps
     Public Function IsAppInstalled(ByVal str_AppName As String, ByVal bln_AppNamePartialMatch As Boolean) As Boolean
         Try
 
-            Dim key_HKLM As RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Uninstall")
-            If Not key_HKLM Is Nothing Then
-                ' Order does not matter here because the first match returns.
-                For Each str_Key As String In key_HKLM.GetSubKeyNames
-                    Dim newKey As RegistryKey = key_HKLM.OpenSubKey(str_Key)
+            Using key_HKLM As RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Uninstall")
+                If Not key_HKLM Is Nothing Then
+                    ' Order does not matter here because the first match returns.
+                    For Each str_Key As String In key_HKLM.GetSubKeyNames
+                        Using newKey As RegistryKey = key_HKLM.OpenSubKey(str_Key)
 
-                    If Not newKey.GetValue("DISPLAYNAME") = Nothing Then
-                        If bln_AppNamePartialMatch Then
-                            If Not newKey.GetValue("DISPLAYNAME").ToString.ToUpper.Contains(str_AppName.ToUpper) Then Continue For
-                            Return True
-                        Else
-                            If newKey.GetValue("DISPLAYNAME").ToString.ToUpper = str_AppName.ToUpper Then Return True
-                        End If
-                    End If
-                Next
-            End If
+                            If Not newKey.GetValue("DISPLAYNAME") = Nothing Then
+                                If bln_AppNamePartialMatch Then
+                                    If Not newKey.GetValue("DISPLAYNAME").ToString.ToUpper.Contains(str_AppName.ToUpper) Then Continue For
+                                    Return True
+                                Else
+                                    If newKey.GetValue("DISPLAYNAME").ToString.ToUpper = str_AppName.ToUpper Then Return True
+                                End If
+                            End If
+                        End Using
+                    Next
+                End If
+            End Using
 
         Catch ex As Exception
             sub_DebugMessage("	EnumApps: ERROR: Unable to enumerate the Registry at HKLM. Error: " & ex.Message, False, MsgBoxStyle.Information, False)
@@ -306,21 +318,23 @@ Public Class cls_EnumerateApps
         ' throw, is logged and sets ThreadFailed, and the remaining hives are still checked.
         Try
 
-            Dim key_HKCU As RegistryKey = My.Computer.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Uninstall")
-            If Not key_HKCU Is Nothing Then
-                For Each str_Key As String In key_HKCU.GetSubKeyNames
-                    Dim newKey As RegistryKey = key_HKCU.OpenSubKey(str_Key)
+            Using key_HKCU As RegistryKey = My.Computer.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Uninstall")
+                If Not key_HKCU Is Nothing Then
+                    For Each str_Key As String In key_HKCU.GetSubKeyNames
+                        Using newKey As RegistryKey = key_HKCU.OpenSubKey(str_Key)
 
-                    If Not newKey.GetValue("DISPLAYNAME") = Nothing Then
-                        If bln_AppNamePartialMatch Then
-                            If Not newKey.GetValue("DISPLAYNAME").ToString.ToUpper.Contains(str_AppName.ToUpper) Then Continue For
-                            Return True
-                        Else
-                            If newKey.GetValue("DISPLAYNAME").ToString.ToUpper = str_AppName.ToUpper Then Return True
-                        End If
-                    End If
-                Next
-            End If
+                            If Not newKey.GetValue("DISPLAYNAME") = Nothing Then
+                                If bln_AppNamePartialMatch Then
+                                    If Not newKey.GetValue("DISPLAYNAME").ToString.ToUpper.Contains(str_AppName.ToUpper) Then Continue For
+                                    Return True
+                                Else
+                                    If newKey.GetValue("DISPLAYNAME").ToString.ToUpper = str_AppName.ToUpper Then Return True
+                                End If
+                            End If
+                        End Using
+                    Next
+                End If
+            End Using
 
         Catch ex As Exception
             sub_DebugMessage("	EnumApps: ERROR: Unable to enumerate the Registry at HKCU. Error: " & ex.Message, False, MsgBoxStyle.Information, False)
@@ -330,21 +344,23 @@ Public Class cls_EnumerateApps
         If str_OSArchitecture.Contains("64") Then
             Try
 
-                Dim key_HKLM64 As RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey("Software\Wow6432Node\Microsoft\Windows\CurrentVersion\Uninstall")
-                If Not key_HKLM64 Is Nothing Then
-                    For Each str_Key As String In key_HKLM64.GetSubKeyNames
-                        Dim newKey As RegistryKey = key_HKLM64.OpenSubKey(str_Key)
+                Using key_HKLM64 As RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey("Software\Wow6432Node\Microsoft\Windows\CurrentVersion\Uninstall")
+                    If Not key_HKLM64 Is Nothing Then
+                        For Each str_Key As String In key_HKLM64.GetSubKeyNames
+                            Using newKey As RegistryKey = key_HKLM64.OpenSubKey(str_Key)
 
-                        If Not newKey.GetValue("DISPLAYNAME") = Nothing Then
-                            If bln_AppNamePartialMatch Then
-                                If Not newKey.GetValue("DISPLAYNAME").ToString.ToUpper.Contains(str_AppName.ToUpper) Then Continue For
-                                Return True
-                            Else
-                                If newKey.GetValue("DISPLAYNAME").ToString.ToUpper = str_AppName.ToUpper Then Return True
-                            End If
-                        End If
-                    Next
-                End If
+                                If Not newKey.GetValue("DISPLAYNAME") = Nothing Then
+                                    If bln_AppNamePartialMatch Then
+                                        If Not newKey.GetValue("DISPLAYNAME").ToString.ToUpper.Contains(str_AppName.ToUpper) Then Continue For
+                                        Return True
+                                    Else
+                                        If newKey.GetValue("DISPLAYNAME").ToString.ToUpper = str_AppName.ToUpper Then Return True
+                                    End If
+                                End If
+                            End Using
+                        Next
+                    End If
+                End Using
 
             Catch ex As Exception
                 sub_DebugMessage("	EnumApps: ERROR: Unable to enumerate the Registry at HKLM64. Error: " & ex.Message, False, MsgBoxStyle.Information, False)
@@ -353,21 +369,23 @@ Public Class cls_EnumerateApps
 
             Try
 
-                Dim key_HKCU64 As RegistryKey = My.Computer.Registry.CurrentUser.OpenSubKey("Software\Wow6432Node\Microsoft\Windows\CurrentVersion\Uninstall")
-                If Not key_HKCU64 Is Nothing Then
-                    For Each str_Key As String In key_HKCU64.GetSubKeyNames
-                        Dim newKey As RegistryKey = key_HKCU64.OpenSubKey(str_Key)
+                Using key_HKCU64 As RegistryKey = My.Computer.Registry.CurrentUser.OpenSubKey("Software\Wow6432Node\Microsoft\Windows\CurrentVersion\Uninstall")
+                    If Not key_HKCU64 Is Nothing Then
+                        For Each str_Key As String In key_HKCU64.GetSubKeyNames
+                            Using newKey As RegistryKey = key_HKCU64.OpenSubKey(str_Key)
 
-                        If Not newKey.GetValue("DISPLAYNAME") = Nothing Then
-                            If bln_AppNamePartialMatch Then
-                                If Not newKey.GetValue("DISPLAYNAME").ToString.ToUpper.Contains(str_AppName.ToUpper) Then Continue For
-                                Return True
-                            Else
-                                If newKey.GetValue("DISPLAYNAME").ToString.ToUpper = str_AppName.ToUpper Then Return True
-                            End If
-                        End If
-                    Next
-                End If
+                                If Not newKey.GetValue("DISPLAYNAME") = Nothing Then
+                                    If bln_AppNamePartialMatch Then
+                                        If Not newKey.GetValue("DISPLAYNAME").ToString.ToUpper.Contains(str_AppName.ToUpper) Then Continue For
+                                        Return True
+                                    Else
+                                        If newKey.GetValue("DISPLAYNAME").ToString.ToUpper = str_AppName.ToUpper Then Return True
+                                    End If
+                                End If
+                            End Using
+                        Next
+                    End If
+                End Using
 
             Catch ex As Exception
                 sub_DebugMessage("	EnumApps: ERROR: Unable to enumerate the Registry at HKCU64. Error: " & ex.Message, False, MsgBoxStyle.Information, False)
