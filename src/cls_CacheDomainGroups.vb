@@ -41,6 +41,9 @@ Public Class cls_CacheDomainGroups
 
             ' Only SpinDown sets this back to True. The worker itself never does.
             _bln_ThreadComplete = False
+            ' A new run starts with no failure and no groups.
+            _bln_ThreadFailed = False
+            _arr_CachedDomainGroups.Clear()
 
             Dim tds As New ThreadStart(AddressOf _Start)
             _thread = New Thread(tds)
@@ -89,34 +92,33 @@ Public Class cls_CacheDomainGroups
 
             Dim dtm_Start As Date = Now()
 
-            Dim de_ADEntry As New System.DirectoryServices.DirectoryEntry("LDAP://" & str_EnvDomainName)
-            Dim de_ADSearcher As New System.DirectoryServices.DirectorySearcher(de_ADEntry)
-            Dim obj_Result As Object
+            Using de_ADEntry As New System.DirectoryServices.DirectoryEntry("LDAP://" & str_EnvDomainName),
+                  de_ADSearcher As New System.DirectoryServices.DirectorySearcher(de_ADEntry)
+                Dim obj_Result As Object
 
-            Monitor.Enter(de_ADEntry)
+                Monitor.Enter(de_ADEntry)
 
-            ' If no account matches, FindOne returns Nothing. Reading Properties then throws, and
-            ' that is handled as a directory error.
-            de_ADSearcher.Filter = ("sAMAccountName=" & str_EnvDomainUserName)
-            de_ADSearcher.PropertiesToLoad.Add("MemberOf")
+                ' If no account matches, FindOne returns Nothing. Reading Properties then throws, and
+                ' that is handled as a directory error.
+                de_ADSearcher.Filter = ("sAMAccountName=" & str_EnvDomainUserName)
+                de_ADSearcher.PropertiesToLoad.Add("MemberOf")
 
-            obj_Result = de_ADSearcher.FindOne()
+                obj_Result = de_ADSearcher.FindOne()
 
-            Dim str_Group As String
+                Dim str_Group As String
 
-            ' For example, CN=Finance Users,OU=Groups,DC=corp becomes Finance Users.
-            For Each str_Group In obj_Result.Properties("MemberOf")
+                ' For example, CN=Finance Users,OU=Groups,DC=corp becomes Finance Users.
+                For Each str_Group In obj_Result.Properties("MemberOf")
 
-                'Strip out CN= and characters after the first comma
-                str_Group = str_Group.Substring(0, str_Group.IndexOf(","))
-                str_Group = str_Group.Replace("CN=", "")
+                    'Strip out CN= and characters after the first comma
+                    str_Group = str_Group.Substring(0, str_Group.IndexOf(","))
+                    str_Group = str_Group.Replace("CN=", "")
 
-                ' The list is never cleared, so a second SpinUp on the same instance adds
-                ' duplicate names.
-                _arr_CachedDomainGroups.Add(str_Group)
-            Next
+                    _arr_CachedDomainGroups.Add(str_Group)
+                Next
 
-            Monitor.Exit(de_ADEntry)
+                Monitor.Exit(de_ADEntry)
+            End Using
 
             Dim dbl_TimeTaken = System.Math.Round((Now() - dtm_Start).TotalSeconds, 2)
             sub_DebugMessage(vbTab & "CacheDomainGroups: Reading Active Directory was successful (took " & dbl_TimeTaken & " seconds)", False, MsgBoxStyle.Information, False)
