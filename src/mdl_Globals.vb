@@ -73,7 +73,7 @@ Module mdl_Globals
 
 #Region " Disable Form Close Button "
 
-    Private Declare Function RemoveMenu Lib "user32" (ByVal hMenu As IntPtr, ByVal nPosition As Integer, ByVal wFlags As Long) As IntPtr
+    Private Declare Function RemoveMenu Lib "user32" (ByVal hMenu As IntPtr, ByVal nPosition As Integer, ByVal wFlags As Integer) As IntPtr
     Private Declare Function GetSystemMenu Lib "user32" (ByVal hWnd As IntPtr, ByVal bRevert As Boolean) As IntPtr
     Private Declare Function GetMenuItemCount Lib "user32" Alias "GetMenuItemCount" (ByVal hMenu As IntPtr) As Integer
     Private Declare Function DrawMenuBar Lib "user32" (ByVal hwnd As IntPtr) As Boolean
@@ -252,11 +252,12 @@ Module mdl_Globals
 
         Try
             'Decrypt file
-            Dim IOFile As New IO.FileStream(str_FileToDecrypt, IO.FileMode.Open, IO.FileAccess.Read)
-            Dim FileReader As New IO.BinaryReader(IOFile)
             Dim SymmetricData As Encryption.Data
-            SymmetricData = enc_SymmetricType.Decrypt(FileReader.BaseStream, enc_Key)
-            FileReader.Close()
+            Using IOFile As New IO.FileStream(str_FileToDecrypt, IO.FileMode.Open, IO.FileAccess.Read)
+                Dim FileReader As New IO.BinaryReader(IOFile)
+                SymmetricData = enc_SymmetricType.Decrypt(FileReader.BaseStream, enc_Key)
+                FileReader.Close()
+            End Using
 
             ' Drops everything before the first "<" so the result starts at the XML root. Text
             ' with no "<" throws and yields Nothing.

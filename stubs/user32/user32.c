@@ -2,12 +2,11 @@
  * (DisableCloseButton). Mono's X11 windows have no system menu, so there is nothing to remove:
  * GetSystemMenu gives no menu, a menu has no items, and RemoveMenu and DrawMenuBar change nothing.
  * Built as libuser32.so next to App.exe (src/App.vbproj), where Mono finds it first. */
-#include <stdint.h>
 
 void *GetSystemMenu(void *hWnd, int bRevert) { return 0; }
 
 int GetMenuItemCount(void *hMenu) { return 0; }
 
-void *RemoveMenu(void *hMenu, int nPosition, int64_t wFlags) { return 0; }
+void *RemoveMenu(void *hMenu, int nPosition, unsigned int wFlags) { return 0; }
 
 int DrawMenuBar(void *hWnd) { return 0; }
