@@ -307,10 +307,10 @@ Public Class cls_CompareApps
             Next struct_PolicyApp
 
             ' Calculate Total Time Required
-            Dim str_ExecutionTime = Math.Round((Now - dtm_StartTime).TotalSeconds, 2)
+            Dim dbl_ExecutionTime = Math.Round((Now - dtm_StartTime).TotalSeconds, 2)
 
             ' Send a message to the Debug Log
-            sub_DebugMessage("	CompareApps: Comparison Completed Successfully" & " (took " & str_ExecutionTime & " seconds)",
+            sub_DebugMessage("	CompareApps: Comparison Completed Successfully" & " (took " & dbl_ExecutionTime & " seconds)",
                              False, MsgBoxStyle.Information, False)
 
         Catch ex As Exception

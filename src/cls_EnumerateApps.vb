@@ -246,9 +246,9 @@ Public Class cls_EnumerateApps
             End If
 
             ' Seconds rounded to two places, e.g. 3.14159 s is logged as 3.14.
-            Dim lng_TimeElapsed = Math.Round((Now - dt_TimeStamp).TotalSeconds, 2)
+            Dim dbl_TimeElapsed = Math.Round((Now - dt_TimeStamp).TotalSeconds, 2)
 
-            sub_DebugMessage("	EnumApps: Registry enumeration was successful (took " & lng_TimeElapsed & " seconds)", False, MsgBoxStyle.Information, False)
+            sub_DebugMessage("	EnumApps: Registry enumeration was successful (took " & dbl_TimeElapsed & " seconds)", False, MsgBoxStyle.Information, False)
 
         Catch ex As Exception
             sub_DebugMessage("	EnumApps: ERROR: Unable to enumerate the Registry. Error: " & ex.Message, False, MsgBoxStyle.Information, False)

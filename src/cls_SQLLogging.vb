@@ -47,8 +47,8 @@ Public Class cls_SQLLogging
             intRecordsAffected = sqlCommand.ExecuteNonQuery
             ' Elapsed time includes connecting, rounded to two places, e.g. 1.2345 s is shown as
             ' 1.23.
-            Dim sglSeconds = Math.Round((Now - dtm_SQLStart).TotalSeconds, 2)
-            sub_DebugMessage(vbTab & "Logging: Initial Report Sent Successfully (took " & sglSeconds & " seconds)", False, MsgBoxStyle.Information, False)
+            Dim dblSeconds = Math.Round((Now - dtm_SQLStart).TotalSeconds, 2)
+            sub_DebugMessage(vbTab & "Logging: Initial Report Sent Successfully (took " & dblSeconds & " seconds)", False, MsgBoxStyle.Information, False)
         Catch ex As Exception
             sub_DebugMessage(vbTab & "Logging: ERROR: Unable to Send Initial Report. Error: " & ex.Message, False, MsgBoxStyle.Information, False)
         End Try
@@ -91,8 +91,8 @@ Public Class cls_SQLLogging
                 sub_SetSQLParameter(sqlCommand, "@MachineSerial", str_EnvComputerSerial)
                 sqlCommand.CommandText = "DELETE FROM AppReporting WHERE MachineName=@MachineName AND MachineSerial=@MachineSerial;"
                 intRecordsAffected = sqlCommand.ExecuteNonQuery
-                Dim sglSeconds = Math.Round((Now - dtm_SQLStart).TotalSeconds, 2)
-                sub_DebugMessage(vbTab & "Logging: Existing Records Removed Successfully (took " & sglSeconds & " seconds)", False, MsgBoxStyle.Information, False)
+                Dim dblSeconds = Math.Round((Now - dtm_SQLStart).TotalSeconds, 2)
+                sub_DebugMessage(vbTab & "Logging: Existing Records Removed Successfully (took " & dblSeconds & " seconds)", False, MsgBoxStyle.Information, False)
             Catch ex As Exception
                 sub_DebugMessage(vbTab & "Logging: ERROR: Unable to Remove Existing Records. Error: " & ex.Message, False, MsgBoxStyle.Information, False)
             End Try
@@ -121,8 +121,8 @@ Public Class cls_SQLLogging
                 ' with status 'Queued'.
                 sqlCommand.CommandText = "INSERT INTO AppReporting VALUES(@MachineName,@MachineSerial,@RunTime,@UserName,@AppName,@Version,@GUID,@Uninstall,'Queued');"
                 intRecordsAffected = sqlCommand.ExecuteNonQuery
-                Dim sglSeconds = Math.Round((Now - dtm_SQLStart).TotalSeconds, 2)
-                sub_DebugMessage(vbTab & "Logging: Application Report Sent Successfully (took " & sglSeconds & " seconds)", False, MsgBoxStyle.Information, False)
+                Dim dblSeconds = Math.Round((Now - dtm_SQLStart).TotalSeconds, 2)
+                sub_DebugMessage(vbTab & "Logging: Application Report Sent Successfully (took " & dblSeconds & " seconds)", False, MsgBoxStyle.Information, False)
             Catch ex As Exception
                 sub_DebugMessage(vbTab & "Logging: ERROR: Unable to Send Application Report for " & Application.Name & ". Error: " & ex.Message, False, MsgBoxStyle.Information, False)
             End Try
@@ -170,8 +170,8 @@ Public Class cls_SQLLogging
             ' matches, nothing changes and no error is logged.
             sqlCommand.CommandText = "UPDATE AppReporting SET AppStatus=@Status WHERE MachineName=@MachineName AND MachineSerial=@MachineSerial AND ComplianceRunTime=@RunTime AND MachineUsername=@UserName AND AppName=@AppName;"
             intRecordsAffected = sqlCommand.ExecuteNonQuery
-            Dim sglSeconds = Math.Round((Now - dtm_SQLStart).TotalSeconds, 2)
-            sub_DebugMessage(vbTab & "Logging: Application Status Report Sent Successfully for " & str_Name & " (took " & sglSeconds & " seconds)", False, MsgBoxStyle.Information, False)
+            Dim dblSeconds = Math.Round((Now - dtm_SQLStart).TotalSeconds, 2)
+            sub_DebugMessage(vbTab & "Logging: Application Status Report Sent Successfully for " & str_Name & " (took " & dblSeconds & " seconds)", False, MsgBoxStyle.Information, False)
         Catch ex As Exception
             sub_DebugMessage(vbTab & "Logging: ERROR: Unable to Send Application Status for " & str_Name & ". Error: " & ex.Message, False, MsgBoxStyle.Information, False)
         End Try

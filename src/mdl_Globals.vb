@@ -190,11 +190,11 @@ Module mdl_Globals
 
         sub_DebugMessage("* Application Shutdown *")
         ' Rounds to two decimals, e.g. 12.3456 seconds becomes 12.35.
-        Dim obj_RunTime = Math.Round((Now - dtm_AppStartTime).TotalSeconds, 2)
-        sub_DebugMessage("Application Running Time: " & obj_RunTime & (" seconds"))
+        Dim dbl_RunTime = Math.Round((Now - dtm_AppStartTime).TotalSeconds, 2)
+        sub_DebugMessage("Application Running Time: " & dbl_RunTime & " seconds")
 
-        ' -1 converts to True, so the exit code is also shown in a message box when logging is on.
-        sub_DebugMessage("Exiting Application with Exit Code: " & int_ExitCode, -1)
+        ' The exit code is also shown in a message box when logging is on.
+        sub_DebugMessage("Exiting Application with Exit Code: " & int_ExitCode, True)
         sub_DebugMessage()
 
         'Release DebugLogFile
