@@ -29,22 +29,22 @@ Public Class cls_SQLLogging
             sub_DebugMessage(vbTab & "Logging: ERROR: Unable to connect to SQL Database. Error: " & ex.Message, False, MsgBoxStyle.Information, False)
         End Try
         Try
-            Dim intRecordsAffected As Integer = 0
+            Dim intMachineRecords As Integer = 0
             sub_SetSQLParameter(sqlCommand, "@MachineName", str_EnvComputerName)
             sub_SetSQLParameter(sqlCommand, "@MachineSerial", str_EnvComputerSerial)
             sqlCommand.CommandText = "SELECT Count(MachineName) FROM MachineInformation WHERE MachineName=@MachineName AND MachineSerial=@MachineSerial;"
             ' ExecuteScalar returns an Object that is implicitly converted to Integer here.
-            intRecordsAffected = sqlCommand.ExecuteScalar
+            intMachineRecords = sqlCommand.ExecuteScalar
             ' Set once and shared by both the UPDATE and the INSERT branch.
             sub_SetSQLParameter(sqlCommand, "@RunTime", func_ReturnSQLDate(dtm_AppStartTime))
-            If intRecordsAffected > 0 Then
+            If intMachineRecords > 0 Then
                 sqlCommand.CommandText = "UPDATE MachineInformation SET ComplianceLastRunTime=@RunTime WHERE MachineName=@MachineName AND MachineSerial=@MachineSerial;"
             Else
                 ' Positional insert relies on MachineInformation having exactly these three
                 ' columns in this order.
                 sqlCommand.CommandText = "INSERT INTO MachineInformation VALUES(@MachineName,@MachineSerial,@RunTime);"
             End If
-            intRecordsAffected = sqlCommand.ExecuteNonQuery
+            sqlCommand.ExecuteNonQuery()
             ' Elapsed time includes connecting, rounded to two places, e.g. 1.2345 s is shown as
             ' 1.23.
             Dim dblSeconds = Math.Round((Now - dtm_SQLStart).TotalSeconds, 2)
@@ -86,11 +86,10 @@ Public Class cls_SQLLogging
         ' holds only this run's list.
         If bln_ReportOnlyMode = True Then
             Try
-                Dim intRecordsAffected As Integer = 0
                 sub_SetSQLParameter(sqlCommand, "@MachineName", str_EnvComputerName)
                 sub_SetSQLParameter(sqlCommand, "@MachineSerial", str_EnvComputerSerial)
                 sqlCommand.CommandText = "DELETE FROM AppReporting WHERE MachineName=@MachineName AND MachineSerial=@MachineSerial;"
-                intRecordsAffected = sqlCommand.ExecuteNonQuery
+                sqlCommand.ExecuteNonQuery()
                 Dim dblSeconds = Math.Round((Now - dtm_SQLStart).TotalSeconds, 2)
                 sub_DebugMessage(vbTab & "Logging: Existing Records Removed Successfully (took " & dblSeconds & " seconds)", False, MsgBoxStyle.Information, False)
             Catch ex As Exception
@@ -103,10 +102,6 @@ Public Class cls_SQLLogging
             ' Each application has its own Try, so one failed insert is logged and the rest are
             ' still sent.
             Try
-                Dim intRecordsAffected As Integer = 0
-                Dim strVersion As String = Application.Version
-                Dim strGUID As String = Application.WindowsInstallerGUID
-                Dim strUninSTRING As String = Application.UninstallString
                 sub_SetSQLParameter(sqlCommand, "@MachineName", str_EnvComputerName)
                 sub_SetSQLParameter(sqlCommand, "@MachineSerial", str_EnvComputerSerial)
                 sub_SetSQLParameter(sqlCommand, "@RunTime", func_ReturnSQLDate(dtm_AppStartTime))
@@ -114,13 +109,13 @@ Public Class cls_SQLLogging
                 sub_SetSQLParameter(sqlCommand, "@AppName", Application.Name)
                 ' Empty or missing version, GUID and uninstall string are stored as NULL, while
                 ' names are stored as "".
-                sub_SetSQLParameter(sqlCommand, "@Version", strVersion, True)
-                sub_SetSQLParameter(sqlCommand, "@GUID", strGUID, True)
-                sub_SetSQLParameter(sqlCommand, "@Uninstall", strUninSTRING, True)
+                sub_SetSQLParameter(sqlCommand, "@Version", Application.Version, True)
+                sub_SetSQLParameter(sqlCommand, "@GUID", Application.WindowsInstallerGUID, True)
+                sub_SetSQLParameter(sqlCommand, "@Uninstall", Application.UninstallString, True)
                 ' Positional insert relies on the AppReporting column order; every new row starts
                 ' with status 'Queued'.
                 sqlCommand.CommandText = "INSERT INTO AppReporting VALUES(@MachineName,@MachineSerial,@RunTime,@UserName,@AppName,@Version,@GUID,@Uninstall,'Queued');"
-                intRecordsAffected = sqlCommand.ExecuteNonQuery
+                sqlCommand.ExecuteNonQuery()
                 Dim dblSeconds = Math.Round((Now - dtm_SQLStart).TotalSeconds, 2)
                 sub_DebugMessage(vbTab & "Logging: Application Report Sent Successfully (took " & dblSeconds & " seconds)", False, MsgBoxStyle.Information, False)
             Catch ex As Exception
@@ -158,7 +153,6 @@ Public Class cls_SQLLogging
             sub_DebugMessage(vbTab & "Logging: ERROR: Unable to connect to SQL Database. Error: " & ex.Message, False, MsgBoxStyle.Information, False)
         End Try
         Try
-            Dim intRecordsAffected As Integer = 0
             sub_SetSQLParameter(sqlCommand, "@Status", str_Status)
             sub_SetSQLParameter(sqlCommand, "@MachineName", str_EnvComputerName)
             sub_SetSQLParameter(sqlCommand, "@MachineSerial", str_EnvComputerSerial)
@@ -169,7 +163,7 @@ Public Class cls_SQLLogging
             ' func_ReturnSQLDate must produce the same value it gave at insert time. If no row
             ' matches, nothing changes and no error is logged.
             sqlCommand.CommandText = "UPDATE AppReporting SET AppStatus=@Status WHERE MachineName=@MachineName AND MachineSerial=@MachineSerial AND ComplianceRunTime=@RunTime AND MachineUsername=@UserName AND AppName=@AppName;"
-            intRecordsAffected = sqlCommand.ExecuteNonQuery
+            sqlCommand.ExecuteNonQuery()
             Dim dblSeconds = Math.Round((Now - dtm_SQLStart).TotalSeconds, 2)
             sub_DebugMessage(vbTab & "Logging: Application Status Report Sent Successfully for " & str_Name & " (took " & dblSeconds & " seconds)", False, MsgBoxStyle.Information, False)
         Catch ex As Exception
