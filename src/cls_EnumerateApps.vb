@@ -132,9 +132,7 @@ Public Class cls_EnumerateApps
                             ' Duplicates are found by scanning everything collected so far and
                             ' comparing names without regard to case. For example, "Foo Tool" and "FOO
                             ' TOOL" count as one program.
-                            For Each obj As Object In _arr_Applications
-                                Dim app As struct_InstalledApplication = DirectCast(obj, struct_InstalledApplication)
-
+                            For Each app As struct_InstalledApplication In _arr_Applications
                                 If newKey.GetValue("DISPLAYNAME").ToString.ToUpper = app.Name.ToUpper Then bln_Exists = True
                             Next
 
@@ -163,9 +161,7 @@ Public Class cls_EnumerateApps
 
                             Dim bln_Exists As Boolean = False
 
-                            For Each obj As Object In _arr_Applications
-                                Dim app As struct_InstalledApplication = DirectCast(obj, struct_InstalledApplication)
-
+                            For Each app As struct_InstalledApplication In _arr_Applications
                                 If newKey.GetValue("DISPLAYNAME").ToString.ToUpper = app.Name.ToUpper Then bln_Exists = True
                             Next
 
@@ -197,9 +193,7 @@ Public Class cls_EnumerateApps
 
                                 Dim bln_Exists As Boolean = False
 
-                                For Each obj As Object In _arr_Applications
-                                    Dim app As struct_InstalledApplication = DirectCast(obj, struct_InstalledApplication)
-
+                                For Each app As struct_InstalledApplication In _arr_Applications
                                     If newKey.GetValue("DISPLAYNAME").ToString.ToUpper = app.Name.ToUpper Then bln_Exists = True
                                 Next
 
@@ -225,9 +219,7 @@ Public Class cls_EnumerateApps
 
                                 Dim bln_Exists As Boolean = False
 
-                                For Each obj As Object In _arr_Applications
-                                    Dim app As struct_InstalledApplication = DirectCast(obj, struct_InstalledApplication)
-
+                                For Each app As struct_InstalledApplication In _arr_Applications
                                     If newKey.GetValue("DISPLAYNAME").ToString.ToUpper = app.Name.ToUpper Then bln_Exists = True
                                 Next
 
