@@ -269,7 +269,7 @@ Public Class frm_Main
         CompareApps.SpinUp()
     End Sub
 
-    Private Sub sub_CompareAppsCompleteCheck() Handles CompareApps.Finished
+    Private Sub sub_CompareAppsFinished() Handles CompareApps.Finished
 
         Dim myStruct_ActionApplication As struct_ActionApplication
 
@@ -392,7 +392,7 @@ Public Class frm_Main
 
     End Sub
 
-    Private Sub sub_ActionAppsCompleteCheck() Handles ActionApps.Finished
+    Private Sub sub_ActionAppsFinished() Handles ActionApps.Finished
         Try
 
             ActionApps.SpinDown()
@@ -456,7 +456,6 @@ Public Class frm_Main
 
                 mdl_Globals.sub_DebugMessage("Checking: " + clArgs(intCount).ToUpper, False, MsgBoxStyle.Information, False)
 
-                strCheck = Nothing
                 strCheck = "/E:"
                 ' Matching uses Contains on the upper-cased argument, so a switch is found
                 ' anywhere in an argument and in any letter case.
