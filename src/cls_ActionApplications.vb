@@ -14,7 +14,7 @@ Public Class cls_ActionApplications
     Private _bln_ThreadComplete As New Boolean
     Private _bln_ThreadFailed As New Boolean
     Private _int_ProcessExitCode As New Integer
-    Private _dtm_ScanTimeStart As New Date
+    Private _dtm_ProcessStartTime As New Date
     Private _arr_ActionApplications As New ArrayList
 
     'Public Properties
@@ -145,7 +145,7 @@ Public Class cls_ActionApplications
                     End If
 
                     'add quotes to uninstallfile if it has spaces
-                    If str_UninstallFile.Contains(" ") = True AndAlso str_UninstallFile.First() <> ("""") Then
+                    If str_UninstallFile.Contains(" ") = True AndAlso str_UninstallFile.First() <> """" Then
                         str_UninstallFile = """" & str_UninstallFile & """"
                     End If
 
@@ -170,17 +170,17 @@ Public Class cls_ActionApplications
                     ' Timing starts at process launch, so Removal_Timeout covers the uninstaller's
                     ' run and the verification after it. It is read as whole seconds, and a
                     ' non-numeric value fails the application.
-                    _dtm_ScanTimeStart = Now()
+                    _dtm_ProcessStartTime = Now()
                     _process.Start()
 
-                    Dim dbl_TimeTaken As Double = System.Math.Round((Now() - _dtm_ScanTimeStart).TotalSeconds, 2)
+                    Dim dbl_TimeTaken As Double = System.Math.Round((Now() - _dtm_ProcessStartTime).TotalSeconds, 2)
                     Dim bln_AppSuccessfullyRemoved As Boolean = False
 
                     sub_DebugMessage(vbTab & "ActionApps: Waiting for Process to complete...", False, MsgBoxStyle.Information, False)
                     Do
 
                         Thread.Sleep(1000)
-                        dbl_TimeTaken = System.Math.Round((Now() - _dtm_ScanTimeStart).TotalSeconds, 2)
+                        dbl_TimeTaken = System.Math.Round((Now() - _dtm_ProcessStartTime).TotalSeconds, 2)
 
                         If _process.HasExited Then
 
@@ -204,7 +204,7 @@ Public Class cls_ActionApplications
                                             sub_DebugMessage(vbTab & "ActionApps: Application still present. Retry in 2 seconds...", False, MsgBoxStyle.Information, False)
                                         End If
 
-                                        dbl_TimeTaken = System.Math.Round((Now() - _dtm_ScanTimeStart).TotalSeconds, 2)
+                                        dbl_TimeTaken = System.Math.Round((Now() - _dtm_ProcessStartTime).TotalSeconds, 2)
                                     Loop Until bln_AppSuccessfullyRemoved = True Or dbl_TimeTaken >= Integer.Parse(My.Resources.Removal_Timeout)
 
                                     If bln_AppSuccessfullyRemoved = False Then
