@@ -252,7 +252,7 @@ Public Class cls_CompareApps
                                 ' and the action entry carries WindowsInstallerGUID instead.
                                 If Not struct_InstApp.WindowsInstaller Then
 
-                                    ' Determine next space habit for our uninstall string (from our policy)
+                                    ' Use the uninstall string from our policy, where it gives one
                                     If struct_PolicyApp.UninstallString <> Nothing Then
                                         ' With UninstallStringSupplement set, the policy text is
                                         ' appended after one space to the registry command.
@@ -379,7 +379,7 @@ Public Class cls_CompareApps
         ' the result is False.
         For i = 0 To Math.Max(arr_AppVersionCurrent.Length, arr_AppVersionCompliance.Length) - 1
 
-            ' Set Defualt Value for Array Comparison (to avoid error)
+            ' Set Default Value for Array Comparison (to avoid error)
             Dim int_ArrayCompliance As Integer = 0
             Dim int_ArrayCurrent As Integer = 0
 
